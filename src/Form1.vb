@@ -632,8 +632,7 @@ Public Class Form1
                         version = f.Split(New String() {" v"}, StringSplitOptions.None)(1).Trim()
                     End Try
                     version = version.Split(" ")(0).ToUpper().Replace(".HEX", "")
-                    ListViewVersions.Items.Add(TYPES(type, 0))
-                    ListViewVersions.Items(type).SubItems.Add(version)
+                    ListViewVersions.Items.Add(TYPES(type, 0)).SubItems.Add(version)
                     Exit For
                 End If
 
