@@ -22,6 +22,7 @@ Public Class Form1
         Dim lock As Object
         Dim homeFix As Boolean
         Dim Sw As StreamWriter
+        Dim IdentificationString As String
     End Structure
 
     ''' <summary>
@@ -69,7 +70,6 @@ Public Class Form1
     Dim Diagnostic_File = String.Empty
     Dim Sw As StreamWriter
     Private FileList As String()
-    Dim IdentificationString As String
     Dim BuildNumber As String
     Dim executingAssembly As [Assembly] = [Assembly].GetExecutingAssembly()
     Dim myAssemblyPath As String = executingAssembly.Location.Substring(0, InStrRev(executingAssembly.Location, "\"))
@@ -141,13 +141,15 @@ Public Class Form1
                         If found Then
                             Dim port_name As String = lvint.Text
                             lvint.Remove()
-                            Dim i As Integer = 0
+                            Dim i As Integer = -1
                             For Each tmpSp As PortControls In ComPorts
                                 If tmpSp.Name = port_name Then
                                     i = ComPorts.IndexOf(tmpSp)
                                     Exit For
                                 End If
                             Next
+                            ' A port that failed to open has no entries to tear down.
+                            If i < 0 Then Continue For
                             Try
                                 ' Closing a port whose adapter is gone can throw; Dispose is then
                                 ' the fallback.
@@ -157,6 +159,7 @@ Public Class Form1
                             Catch ex As Exception
                                 CType(ComPorts(i), PortControls).SerialPort.Dispose()
                             End Try
+                            If CType(ComPorts(i), PortControls).ds IsNot Nothing Then CType(ComPorts(i), PortControls).ds.Close()
                             ' Lose the references
                             For Each tmpSt As PortStatus In PortsOpen
                                 If tmpSt.Name = port_name Then
@@ -208,12 +211,12 @@ Public Class Form1
             Try
                 tmpPort.SerialPort.Open()
                 PortsOpen.Add(tmp)
+                ComPorts.Add(tmpPort)
                 UpdateStatusList(portname, "Com Port Open")
                 UpdateStatusList(portname, "Sending Init String")
                 Dim im As String = "ATE0V1%I30=63" + Chr(13)
                 tmpPort.SerialPort.Write(im)
                 Diagnostic_Send(im, portname)
-                ComPorts.Add(tmpPort)
             Catch ex As Exception
                 UpdateStatusList(portname, "Error Opening Com Port")
             End Try
@@ -686,18 +689,18 @@ Public Class Form1
             If TmpPortControls.SerialPort.IsOpen AndAlso ps.CurrentState = ReflashStates.SENDING_HEX Then
                 System.Threading.Thread.Sleep(TmpPortControls.throttle)
                 Dim toread As Integer
-                ' Full blocks go out while more than 240 chars remain, then the exact remainder.
+                ' Full blocks go out while more than BufferSize chars remain, then the exact
+                ' remainder.
                 ' FileSizeLeftToSend counts bytes and ReadBlock counts chars, and the two agree
                 ' only for single-byte text.
-                If TmpPortControls.FileSizeLeftToSend > 240 Then
+                If TmpPortControls.FileSizeLeftToSend > TmpPortControls.BufferSize Then
                     toread = TmpPortControls.BufferSize
                 Else
                     toread = TmpPortControls.FileSizeLeftToSend
                 End If
                 Dim json As Char()
-                ' ReDim takes an upper bound, so json holds toread + 1 chars and ReadBlock may
-                ' return that many. With BufferSize 200, that is up to 201 chars per tick.
-                ReDim json(toread)
+                ' ReDim takes an upper bound, so json holds toread chars.
+                ReDim json(toread - 1)
                 Dim r As Integer = 0
                 r = TmpPortControls.ds.ReadBlock(json, 0, json.Length)
                 TmpPortControls.FileSizeLeftToSend = TmpPortControls.FileSizeLeftToSend - r
@@ -775,9 +778,9 @@ Public Class Form1
                         ps.CurrentState = ReflashStates.WAITING_IDENTIFICATION
 
                     Case ReflashStates.WAITING_IDENTIFICATION
-                        ' Stores whatever chunk arrived, complete or not. It is read back when the
-                        ' build number arrives.
-                        IdentificationString = resp
+                        ' Stores whatever chunk arrived, complete or not, with this port. It is read
+                        ' back when the build number arrives.
+                        ps.IdentificationString = resp
                         Output("ATI9" + Chr(13))
                         ps.CurrentState = ReflashStates.WAITING_BUILD_NUMBER
 
@@ -792,7 +795,7 @@ Public Class Form1
                             BuildNumber = "0"
                         End If
                         ' Select an action
-                        resp = IdentificationString
+                        resp = ps.IdentificationString
                         ' An identification without any of these words leaves the port waiting in
                         ' this state, since nothing new is requested.
                         If (resp.Contains("IRIS") Or resp.Contains("Edge") Or resp.Contains("74") Or resp.Contains("GT") Or resp.Contains("HON") Or resp.Contains("TDA")) Then
@@ -1027,7 +1030,8 @@ Public Class Form1
                                     fs.Close()
 
                                     ' The reader stays open in TmpPortControls for the whole
-                                    ' transfer and is closed when the burn reply arrives.
+                                    ' transfer and is closed when the burn reply arrives, a Nak
+                                    ' stops the sending or the adaptor goes.
                                     TmpPortControls.ds = New StreamReader(File.Open(chosen_file, FileMode.Open, FileAccess.Read, FileShare.Read))
 
                                     Dim fi As New FileInfo(chosen_file)
@@ -1063,7 +1067,7 @@ Public Class Form1
                         ' and sending would never start.
                         If resp.ToUpper.Contains("REFLASH CONNECTED") Then
                             ps.Progress = 10
-                            UpdateStatusList(azp.Name, "Storage Cleared", azp.Progress)
+                            UpdateStatusList(azp.Name, "Storage Cleared", ps.Progress)
                             ps.CurrentState = ReflashStates.SENDING_HEX
                         ElseIf resp.Contains("FLASH error") Then
                             UpdateStatusList(azp.Name, "Unable to upgrade this device")
@@ -1085,6 +1089,7 @@ Public Class Form1
                             If resp.Contains("Nak") Then
                                 ' kill the process
                                 ps.CurrentState = ReflashStates.FAILED
+                                TmpPortControls.ds.Close()
                             End If
                         End If
                     Case ReflashStates.BURN_SENT

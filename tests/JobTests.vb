@@ -8,7 +8,7 @@ Public Class JobTests
         If File.Exists(Reflasher.TraceFile) Then File.Delete(Reflasher.TraceFile)
         Using app As New Reflasher()
             Dim rows As String() = app.OnUI(Function() app.Control(Of ListView)("ListViewVersions").Items.Cast(Of ListViewItem).Select(Function(item) item.Text + " = " + item.SubItems(1).Text).ToArray())
-            Assert.Equal({"T1xx, T2xx, T4xx, T6xx, Homexx, GTxx, TDA14xx = 3.10.0.0", "EDGE VS53xx = 2.1.0.0"}, rows)
+            Assert.Equal({"T1xx, T2xx, T4xx, T6xx, Homexx, GTxx, TDA14xx = 3.10.0.0", "TDA74xx = 4.9.0.0", "EDGE VS53xx = 2.1.0.0"}, rows)
             Assert.Matches("^IRIS USB Reflasher  \d+\.\d+$", app.OnUI(Function() app.Form.Text))
             app.Close()
         End Using
@@ -24,6 +24,13 @@ Public Class JobTests
             Assert.NotNull(app.Row(Port))
             Assert.Null(app.Row("/dev/ttyUSB-Other-1"))
             Assert.Empty(other.Commands)
+            ' An adaptor whose port does not open takes no other port with it when it goes.
+            Const broken As String = "/dev/ttyUSB-Renbelia Adaptor-9"
+            File.WriteAllText(broken, "")
+            Dim status As String = app.RowWith(broken, "Error", 5)
+            File.Delete(broken)
+            Assert.Equal("Error Opening Com Port | 0%", status)
+            Assert.True(Reflasher.Eventually(Function() app.Row(broken) Is Nothing, 5))
             app.Unplug(terminal)
             Assert.True(Reflasher.Eventually(Function() app.Row(Port) Is Nothing, 5))
             Dim again = app.Plug(Port, "IRIS Touch 400 v4.9", "0")
@@ -44,6 +51,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub Reflash_SendsNewerFileAndItsChecksum()
+        Const port74 As String = "/dev/ttyUSB-Telratix Adaptor-74"
         Using app As New Reflasher()
             Dim terminal = app.Plug(Port, "IRIS Touch 400 v4.8", "5")
             Dim row As String = app.RowWith(Port, "re-boot")
@@ -51,7 +59,14 @@ Public Class JobTests
             Assert.EndsWith(" | 100%", row)
             Assert.Equal(File.ReadAllText(Path.Combine(Reflasher.HexFolder, "T400 v4.9.0.0.hex")), terminal.Image)
             Assert.EndsWith("T400 v4.9.0.0.hex", app.OnUI(Function() app.Form.Text))
+            Dim terminal74 = app.Plug(port74, "IRIS 7400 v4.8", "5")
+            Assert.Contains("re-boot", app.RowWith(port74, "re-boot"))
+            Assert.Equal(File.ReadAllText(Path.Combine(Reflasher.HexFolder, "TDA7400 v4.9.0.0.hex")), terminal74.Image)
+            app.Close()
         End Using
+        ' A 74xx model takes the file in blocks of at most 100 chars, the last one included.
+        Dim blocks = Regex.Matches(File.ReadAllText(Reflasher.TraceFile), Regex.Escape(port74) + " [^\n]* SENT: ([0-9A-F:\r\n]*?)(B[0-9A-F]{4}\r)?\n(?=/dev/|$)")
+        Assert.InRange(blocks.Cast(Of Match).Max(Function(block) block.Groups(1).Length), 1, 100)
     End Sub
 
     <Fact>
@@ -111,10 +126,14 @@ Public Class JobTests
 
     <Fact>
     Public Sub UnknownModel_IsNotFlashed()
+        Const knownPort As String = "/dev/ttyUSB-Renbelia Adaptor-2"
         Using app As New Reflasher()
+            ' Plugged in together, so both are identified in the same rounds.
+            app.Plug(knownPort, "IRIS Touch 400 v4.8", "5")
             Dim terminal = app.Plug(Port, "IRIS Touch 999 v1.0", "0")
             Assert.StartsWith("Unknown Model - It is not possible to upgrade this model - ", app.RowWith(Port, "Unknown Model"))
             Assert.DoesNotContain("ATDF", terminal.Commands)
+            Assert.Contains("re-boot", app.RowWith(knownPort, "re-boot"))
         End Using
     End Sub
 

@@ -13,7 +13,7 @@ Friend Class Reflasher
 
     Shared Sub New()
         Directory.CreateDirectory(HexFolder)
-        For Each name As String In {"T100 v3.9.0.0", "T100 v3.10.0.0", "EDGE_VS5300 v2.1.0.0", "T400 v4.9.0.0", "400NG v4.9.0.0", "HOME20 v19.15.0.0"}
+        For Each name As String In {"T100 v3.9.0.0", "T100 v3.10.0.0", "EDGE_VS5300 v2.1.0.0", "T400 v4.9.0.0", "400NG v4.9.0.0", "HOME20 v19.15.0.0", "TDA7400 v4.9.0.0"}
             WriteHex(Path.Combine(HexFolder, name + ".hex"), 100)
         Next
         WriteHex(Path.Combine(HexFolder, "T200 v4.9.0.0.hex"), 100, badFirstRecord:=True)
