@@ -214,7 +214,7 @@ Public Class Form1
                 ComPorts.Add(tmpPort)
                 UpdateStatusList(portname, "Com Port Open")
                 UpdateStatusList(portname, "Sending Init String")
-                Dim im As String = "ATE0V1%I30=63" + Chr(13)
+                Dim im As String = "ATE0V1%I30=63" + vbCr
                 tmpPort.SerialPort.Write(im)
                 Diagnostic_Send(im, portname)
             Catch ex As Exception
@@ -726,7 +726,7 @@ Public Class Form1
                     ' New String(json) includes the unused tail of the array; Substring(0, r)
                     ' keeps only the chars read.
                     Dim burn1 As String = New String(json).Substring(0, r)
-                    Dim tosend As String = "B" + ps.CheckSum.ToString("X4") + Chr(13)
+                    Dim tosend As String = "B" + ps.CheckSum.ToString("X4") + vbCr
                     json = (burn1 + tosend).ToCharArray
                     r += tosend.Length
                 End If
@@ -750,16 +750,16 @@ Public Class Form1
                         If (resp.Contains("OK") Or resp.Contains("ERROR")) Then
                             ps.BuildDate = ""
                             UpdateStatusList(azp.Name, "Requesting Build Date")
-                            Output("ATI5" + Chr(13))
+                            Output("ATI5" + vbCr)
                             ps.CurrentState = ReflashStates.WAIT_BUILD_DATE
                         End If
 
                     Case ReflashStates.WAIT_BUILD_DATE
                         If (resp.Contains("OK")) Then
-                            UpdateStatusList(azp.Name, resp.Replace(Chr(13), ""))
-                            ps.BuildDate = resp.Replace(Chr(13), "")
+                            UpdateStatusList(azp.Name, resp.Replace(vbCr, ""))
+                            ps.BuildDate = resp.Replace(vbCr, "")
                             UpdateStatusList(azp.Name, "Requesting ID")
-                            Output("ATI3" + Chr(13))
+                            Output("ATI3" + vbCr)
                             ps.CurrentState = ReflashStates.WAITING_IDENTIFICATION
                         End If
 
@@ -774,20 +774,20 @@ Public Class Form1
                             TmpPortControls.MemChip = "Unknown"
                         End If
                         UpdateStatusList(azp.Name, "Requesting ID")
-                        Output("ATI3" + Chr(13))
+                        Output("ATI3" + vbCr)
                         ps.CurrentState = ReflashStates.WAITING_IDENTIFICATION
 
                     Case ReflashStates.WAITING_IDENTIFICATION
                         ' Stores whatever chunk arrived, complete or not, with this port. It is read
                         ' back when the build number arrives.
                         ps.IdentificationString = resp
-                        Output("ATI9" + Chr(13))
+                        Output("ATI9" + vbCr)
                         ps.CurrentState = ReflashStates.WAITING_BUILD_NUMBER
 
                     Case ReflashStates.WAITING_BUILD_NUMBER
                         ' Example: CR LF "123" CR LF CR LF "OK" CR LF becomes "123OK" and then
                         ' "123". Anything non-numeric counts as build 0.
-                        resp = resp.Replace(Chr(13) + Chr(10), "").Trim
+                        resp = resp.Replace(vbCrLf, "").Trim
                         resp = resp.Replace("OK", "")
                         If IsNumeric(resp) Then
                             BuildNumber = resp
@@ -799,7 +799,7 @@ Public Class Form1
                         ' An identification without any of these words leaves the port waiting in
                         ' this state, since nothing new is requested.
                         If (resp.Contains("IRIS") Or resp.Contains("Edge") Or resp.Contains("74") Or resp.Contains("GT") Or resp.Contains("HON") Or resp.Contains("TDA")) Then
-                            UpdateStatusList(azp.Name, resp.Replace(Chr(13), ""))
+                            UpdateStatusList(azp.Name, resp.Replace(vbCr, ""))
 
                             ' Set the buffer size
                             TmpPortControls.BufferSize = 200
@@ -813,7 +813,7 @@ Public Class Form1
                             resp = resp.Replace("IRIS", "").Trim()
                             resp = resp.Replace("Touch", "").Trim()
                             resp = resp.Replace("Connect", "").Trim()
-                            resp = resp.Replace(Chr(13) + Chr(10), "").Trim
+                            resp = resp.Replace(vbCrLf, "").Trim
                             resp = resp.Replace("OK", "").Trim()
                             resp = resp + "." + BuildNumber
                             ' This splits on lowercase "v", so the model text must contain none. A
@@ -845,7 +845,7 @@ Public Class Form1
                             If (type.Contains("NG") Or type.Contains("Duo") Or type.Contains("Solo")) And TmpPortControls.MemChip = "" Then
                                 'need to test for memory technology
                                 UpdateStatusList(azp.Name, "Requesting MemID")
-                                Output("AT&T188" + Chr(13))
+                                Output("AT&T188" + vbCr)
                                 ps.CurrentState = ReflashStates.WAITING_MEMIDENTIFICATION
                                 Exit Select
                             End If
@@ -1005,7 +1005,7 @@ Public Class Form1
 
                                 If wrong_version Then
                                     If type.Contains("NG") Then
-                                        Output("AT&T156" + Chr(13))
+                                        Output("AT&T156" + vbCr)
                                         ' SystemTimer is a Windows Forms timer, so this sleep
                                         ' stalls the window and every other port for 15 seconds.
                                         System.Threading.Thread.Sleep(15000)
@@ -1017,7 +1017,7 @@ Public Class Form1
                                         ' IT7390 need to be fudged, phone should respond with 07018084 but actually gives 09004005
                                         'dow 13 00 02 06 09 1A D8 84 04 05 00 00   should give  dow 13 00 0C 0A 21 43 00 00 02 60 80 70 01 18 00 02 00 02 06 09 1A D8 84 04 05 00 00
                                         If ps.homeFix = False Then
-                                            Output("AT&T10A04005087=02" + Chr(13))
+                                            Output("AT&T10A04005087=02" + vbCr)
                                             ps.CurrentState = ReflashStates.AWAITING_HOME_FIX_RESPONSE
                                             Exit Select
                                         End If
@@ -1039,7 +1039,7 @@ Public Class Form1
 
                                     ' The reply is awaited in AWAITING_STORGAGE_CLEARED; data goes
                                     ' out only after "REFLASH CONNECTED".
-                                    Output("ATDF" + Chr(13))
+                                    Output("ATDF" + vbCr)
                                     ps.CurrentState = ReflashStates.AWAITING_STORGAGE_CLEARED
                                     Exit Select
                                 Else
@@ -1048,7 +1048,7 @@ Public Class Form1
                                     ' the port was found.
                                     If (CheckBoxDefault.Checked) Then
                                         UpdateStatusList(azp.Name, "Software Up To Date, Defaulting Settings")
-                                        Output("AT&F9" + Chr(13))
+                                        Output("AT&F9" + vbCr)
                                         ps.CurrentState = ReflashStates.AWIATING_DEFAULT_RESPONSE
                                     Else
                                         UpdateStatusList(azp.Name, "Reflash Completed - v" + version, 100)
@@ -1082,7 +1082,7 @@ Public Class Form1
                         If ps.LastProgress = ps.Progress Then
 
                         Else
-                            UpdateStatusList(azp.Name, resp.Replace(Chr(13), ","), ps.Progress)
+                            UpdateStatusList(azp.Name, resp.Replace(vbCr, ","), ps.Progress)
                             ps.LastProgress = ps.Progress
                             ' No case handles FAILED, and data is only sent in SENDING_HEX, so the
                             ' port stops here.
@@ -1093,7 +1093,7 @@ Public Class Form1
                             End If
                         End If
                     Case ReflashStates.BURN_SENT
-                        UpdateStatusList(azp.Name, resp.Replace(Chr(13), ""), 100)
+                        UpdateStatusList(azp.Name, resp.Replace(vbCr, ""), 100)
                         TmpPortControls.ds.Close()
                         If resp.ToLower.Contains("re-boot") Then
                         End If
@@ -1107,7 +1107,7 @@ Public Class Form1
                         If resp.Contains("OK") Then
                             ps.homeFix = True
                             UpdateStatusList(azp.Name, "Requesting ID")
-                            Output("ATI3" + Chr(13))
+                            Output("ATI3" + vbCr)
                             ps.CurrentState = ReflashStates.WAITING_IDENTIFICATION
                         End If
                 End Select
