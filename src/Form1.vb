@@ -698,11 +698,10 @@ Public Class Form1
                 Else
                     toread = TmpPortControls.FileSizeLeftToSend
                 End If
-                Dim json As Char()
-                ' ReDim takes an upper bound, so json holds toread chars.
-                ReDim json(toread - 1)
-                Dim r As Integer = 0
-                r = TmpPortControls.ds.ReadBlock(json, 0, json.Length)
+                Dim block As Char()
+                ' ReDim takes an upper bound, so block holds toread chars.
+                ReDim block(toread - 1)
+                Dim r As Integer = TmpPortControls.ds.ReadBlock(block, 0, block.Length)
                 TmpPortControls.FileSizeLeftToSend = TmpPortControls.FileSizeLeftToSend - r
                 Dim csTotal As UInt32 = ps.CheckSum
                 'add the new bytes to the running check sum
@@ -710,7 +709,7 @@ Public Class Form1
                 'therefore just go through the char array 
                 For q As Integer = 0 To r - 1
                     ' The conversion to Byte holds only for character codes up to 255.
-                    Dim val As Byte = Asc(json(q))
+                    Dim val As Byte = Asc(block(q))
                     csTotal += val
                     ' The sum of character codes modulo 65536. Example: a running total of &HFFF0
                     ' plus "A" (&H41) is &H10031, kept as &H0031.
@@ -723,15 +722,15 @@ Public Class Form1
                 If TmpPortControls.ds.EndOfStream Then
                     UpdateStatusList(azp.Name, "Sending Checksum")
                     ps.CurrentState = ReflashStates.BURN_SENT
-                    ' New String(json) includes the unused tail of the array; Substring(0, r)
+                    ' New String(block) includes the unused tail of the array; Substring(0, r)
                     ' keeps only the chars read.
-                    Dim burn1 As String = New String(json).Substring(0, r)
+                    Dim lastData As String = New String(block).Substring(0, r)
                     Dim tosend As String = "B" + ps.CheckSum.ToString("X4") + vbCr
-                    json = (burn1 + tosend).ToCharArray
+                    block = (lastData + tosend).ToCharArray
                     r += tosend.Length
                 End If
-                TmpPortControls.SerialPort.Write(json, 0, r)
-                Diagnostic_Send(json, TmpPortControls.Name)
+                TmpPortControls.SerialPort.Write(block, 0, r)
+                Diagnostic_Send(block, TmpPortControls.Name)
                 ' The first 10% is reached when storage is cleared, and the file spans 10 to 100.
                 ' Example: half the file gives 55. BaseStream.Position counts what the
                 ' StreamReader has buffered, so it can run ahead of what was sent.
