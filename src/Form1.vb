@@ -663,9 +663,8 @@ Public Class Form1
     End Sub
 
     Dim lock As New Object
-    Private Sub ProcessPortTick(ByVal cp As Object)
-        Dim azp As PortStatus = CType(cp, PortStatus)
-        Dim ps As PortStatus = azp
+    Private Sub ProcessPortTick(ByVal entry As PortStatus)
+        Dim ps As PortStatus = entry
         Dim id_slot As Integer = 0
 
 
@@ -720,7 +719,7 @@ Public Class Form1
                 ' one Write. Example: checksum &H0031 sends "B0031" and CR after the data. The
                 ' checksum covers the file only, not the command.
                 If TmpPortControls.ds.EndOfStream Then
-                    UpdateStatusList(azp.Name, "Sending Checksum")
+                    UpdateStatusList(entry.Name, "Sending Checksum")
                     ps.CurrentState = ReflashStates.BURN_SENT
                     ' New String(block) includes the unused tail of the array; Substring(0, r)
                     ' keeps only the chars read.
@@ -748,16 +747,16 @@ Public Class Form1
                         ' Either reply shows that the terminal is answering.
                         If (resp.Contains("OK") Or resp.Contains("ERROR")) Then
                             ps.BuildDate = ""
-                            UpdateStatusList(azp.Name, "Requesting Build Date")
+                            UpdateStatusList(entry.Name, "Requesting Build Date")
                             Output("ATI5" + vbCr)
                             ps.CurrentState = ReflashStates.WAIT_BUILD_DATE
                         End If
 
                     Case ReflashStates.WAIT_BUILD_DATE
                         If (resp.Contains("OK")) Then
-                            UpdateStatusList(azp.Name, resp.Replace(vbCr, ""))
+                            UpdateStatusList(entry.Name, resp.Replace(vbCr, ""))
                             ps.BuildDate = resp.Replace(vbCr, "")
-                            UpdateStatusList(azp.Name, "Requesting ID")
+                            UpdateStatusList(entry.Name, "Requesting ID")
                             Output("ATI3" + vbCr)
                             ps.CurrentState = ReflashStates.WAITING_IDENTIFICATION
                         End If
@@ -772,7 +771,7 @@ Public Class Form1
                         Else
                             TmpPortControls.MemChip = "Unknown"
                         End If
-                        UpdateStatusList(azp.Name, "Requesting ID")
+                        UpdateStatusList(entry.Name, "Requesting ID")
                         Output("ATI3" + vbCr)
                         ps.CurrentState = ReflashStates.WAITING_IDENTIFICATION
 
@@ -798,7 +797,7 @@ Public Class Form1
                         ' An identification without any of these words leaves the port waiting in
                         ' this state, since nothing new is requested.
                         If (resp.Contains("IRIS") Or resp.Contains("Edge") Or resp.Contains("74") Or resp.Contains("GT") Or resp.Contains("HON") Or resp.Contains("TDA")) Then
-                            UpdateStatusList(azp.Name, resp.Replace(vbCr, ""))
+                            UpdateStatusList(entry.Name, resp.Replace(vbCr, ""))
 
                             ' Set the buffer size
                             TmpPortControls.BufferSize = 200
@@ -843,7 +842,7 @@ Public Class Form1
                             ' below.
                             If (type.Contains("NG") Or type.Contains("Duo") Or type.Contains("Solo")) And TmpPortControls.MemChip = "" Then
                                 'need to test for memory technology
-                                UpdateStatusList(azp.Name, "Requesting MemID")
+                                UpdateStatusList(entry.Name, "Requesting MemID")
                                 Output("AT&T188" + vbCr)
                                 ps.CurrentState = ReflashStates.WAITING_MEMIDENTIFICATION
                                 Exit Select
@@ -1046,16 +1045,16 @@ Public Class Form1
                                     ' The checkbox is read when this decision is made, not when
                                     ' the port was found.
                                     If (CheckBoxDefault.Checked) Then
-                                        UpdateStatusList(azp.Name, "Software Up To Date, Defaulting Settings")
+                                        UpdateStatusList(entry.Name, "Software Up To Date, Defaulting Settings")
                                         Output("AT&F9" + vbCr)
                                         ps.CurrentState = ReflashStates.AWIATING_DEFAULT_RESPONSE
                                     Else
-                                        UpdateStatusList(azp.Name, "Reflash Completed - v" + version, 100)
+                                        UpdateStatusList(entry.Name, "Reflash Completed - v" + version, 100)
                                     End If
 
                                 End If
                             Else
-                                UpdateStatusList(azp.Name, "Unknown Model - It is not possible to upgrade this model - " + resp)
+                                UpdateStatusList(entry.Name, "Unknown Model - It is not possible to upgrade this model - " + resp)
                                 Diagnostic_Log("Unknown model", TmpPortControls.Name)
                             End If
                         End If
@@ -1066,13 +1065,13 @@ Public Class Form1
                         ' and sending would never start.
                         If resp.ToUpper.Contains("REFLASH CONNECTED") Then
                             ps.Progress = 10
-                            UpdateStatusList(azp.Name, "Storage Cleared", ps.Progress)
+                            UpdateStatusList(entry.Name, "Storage Cleared", ps.Progress)
                             ps.CurrentState = ReflashStates.SENDING_HEX
                         ElseIf resp.Contains("FLASH error") Then
-                            UpdateStatusList(azp.Name, "Unable to upgrade this device")
+                            UpdateStatusList(entry.Name, "Unable to upgrade this device")
 
                         ElseIf resp.Contains("CONNECT") Then
-                            UpdateStatusList(azp.Name, "Clearing Storage")
+                            UpdateStatusList(entry.Name, "Clearing Storage")
                         End If
 
                     Case ReflashStates.SENDING_HEX
@@ -1081,7 +1080,7 @@ Public Class Form1
                         If ps.LastProgress = ps.Progress Then
 
                         Else
-                            UpdateStatusList(azp.Name, resp.Replace(vbCr, ","), ps.Progress)
+                            UpdateStatusList(entry.Name, resp.Replace(vbCr, ","), ps.Progress)
                             ps.LastProgress = ps.Progress
                             ' No case handles FAILED, and data is only sent in SENDING_HEX, so the
                             ' port stops here.
@@ -1092,20 +1091,20 @@ Public Class Form1
                             End If
                         End If
                     Case ReflashStates.BURN_SENT
-                        UpdateStatusList(azp.Name, resp.Replace(vbCr, ""), 100)
+                        UpdateStatusList(entry.Name, resp.Replace(vbCr, ""), 100)
                         TmpPortControls.ds.Close()
                         If resp.ToLower.Contains("re-boot") Then
                         End If
 
                     Case ReflashStates.AWIATING_DEFAULT_RESPONSE
                         If resp.Contains("OK") Then
-                            UpdateStatusList(azp.Name, "Default Successful - Reflash Completed", 100)
+                            UpdateStatusList(entry.Name, "Default Successful - Reflash Completed", 100)
                         End If
 
                     Case ReflashStates.AWAITING_HOME_FIX_RESPONSE
                         If resp.Contains("OK") Then
                             ps.homeFix = True
-                            UpdateStatusList(azp.Name, "Requesting ID")
+                            UpdateStatusList(entry.Name, "Requesting ID")
                             Output("ATI3" + vbCr)
                             ps.CurrentState = ReflashStates.WAITING_IDENTIFICATION
                         End If
@@ -1113,8 +1112,8 @@ Public Class Form1
             End If
             ' PortStatus is a Structure, so ps is a copy and nothing changed in this tick takes
             ' effect until it is stored back here. IndexOf finds the slot by comparing every field
-            ' against azp, the copy taken at the start of the tick and never changed.
-            PortsOpen(PortsOpen.IndexOf(azp)) = ps
+            ' against entry, the copy taken at the start of the tick and never changed.
+            PortsOpen(PortsOpen.IndexOf(entry)) = ps
             ' Enter a lock here
             SyncLock lock
                 Dim fnd As Boolean = False
