@@ -94,11 +94,10 @@ Public Class Form1
             ' exception.
             TimerComPortScanning.Enabled = False
             Dim moc As ManagementObjectCollection = Nothing
-            Dim objScr As New ManagementObjectSearcher
-            Dim mo As New ManagementObject
-            Dim lvi As New ListViewItem
+            Dim objScr As New ManagementObjectSearcher("Select * from Win32_PnPEntity")
+            Dim mo As ManagementObject
+            Dim lvi As ListViewItem
             Dim ports As New ArrayList
-            objScr = New ManagementObjectSearcher("Select * from Win32_PnPEntity")
             If objScr IsNot Nothing Then
                 moc = objScr.Get
                 If moc IsNot Nothing Then
@@ -129,16 +128,15 @@ Public Class Form1
                         End If
                     Next
                     For Each lvint As ListViewItem In ListViewPortStatus.Items
-                        ' True means the item was not seen in this scan, and its port is torn
-                        ' down.
-                        Dim found As Boolean = True
+                        ' An item not seen in this scan is missing, and its port is torn down.
+                        Dim missing As Boolean = True
                         For Each Name As String In ports
                             If lvint.Text = Name Then
-                                found = False
+                                missing = False
                                 Exit For
                             End If
                         Next
-                        If found Then
+                        If missing Then
                             Dim port_name As String = lvint.Text
                             lvint.Remove()
                             Dim i As Integer = -1

@@ -5,10 +5,6 @@
 Public Class ManagementObjectSearcher
     Private ReadOnly queryString As String
 
-    Public Sub New()
-        Me.New("")
-    End Sub
-
     Public Sub New(queryString As String)
         Me.queryString = queryString
     End Sub
