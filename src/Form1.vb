@@ -185,15 +185,12 @@ Public Class Form1
     ''' Opens the port at 115200 baud and sends the init string. The PortStatus is listed only once
     ''' Open succeeds, and SystemTimer then drives the exchange.
     ''' </summary>
-    Private Sub StartReflash(ByVal fn)
-        Dim portname As String = fn
-        Dim port_name As String
-
-        port_name = Mid(portname, InStr(portname, "(COM", CompareMethod.Text) + 1).Trim(")")
+    Private Sub StartReflash(ByVal portname As String)
+        Dim shortName As String = Mid(portname, InStr(portname, "(COM", CompareMethod.Text) + 1).Trim(")")
 
         Dim tmp As New PortStatus
         tmp.Name = portname
-        tmp.ShortName = port_name
+        tmp.ShortName = shortName
         tmp.CurrentState = ReflashStates.INIT_STRING_SENT
         tmp.RxBuf = ""
         tmp.Progress = 0
@@ -202,9 +199,8 @@ Public Class Form1
         ' Port Controls
         Dim tmpPort As New PortControls
         tmpPort.Name = portname
-        ' The string is converted to the baud rate; the other settings stay at the SerialPort
-        ' defaults.
-        tmpPort.SerialPort = New SerialPort(port_name, "115200")
+        ' The other settings stay at the SerialPort defaults.
+        tmpPort.SerialPort = New SerialPort(shortName, 115200)
         If tmpPort.SerialPort.IsOpen = False Then
             Try
                 tmpPort.SerialPort.Open()
