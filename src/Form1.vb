@@ -866,7 +866,6 @@ Public Class Form1
                                 End If
                             Next
 
-                            Dim fileNames As String() = System.IO.Directory.GetFiles(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Hex"), "*.hex")
                             Dim chosen_file As String = ""
                             For Each f As String In FileList
                                 ' Contains is a substring test and the first hit in FileList wins.
@@ -1087,8 +1086,6 @@ Public Class Form1
                     Case ReflashStates.BURN_SENT
                         UpdateStatusList(entry.Name, resp.Replace(vbCr, ""), 100)
                         TmpPortControls.ds.Close()
-                        If resp.ToLower.Contains("re-boot") Then
-                        End If
 
                     Case ReflashStates.AWIATING_DEFAULT_RESPONSE
                         If resp.Contains("OK") Then
