@@ -1,4 +1,4 @@
-''' <summary>One test a job of ../shared/JOBS.md, each through Form1 as the program runs it.</summary>
+''' <summary>One test a job of the reflasher, each through Form1 as the program runs it.</summary>
 Public Class JobTests
     Const Port As String = "/dev/ttyUSB-Renbelia Adaptor-1"
     Const Init As String = "ATE0V1%I30=63"
