@@ -208,9 +208,9 @@ Public Class Form1
                 ComPorts.Add(tmpPort)
                 UpdateStatusList(portname, "Com Port Open")
                 UpdateStatusList(portname, "Sending Init String")
-                Dim im As String = "ATE0V1%I30=63" + vbCr
-                tmpPort.SerialPort.Write(im)
-                Diagnostic_Send(im, portname)
+                Dim initString As String = "ATE0V1%I30=63" + vbCr
+                tmpPort.SerialPort.Write(initString)
+                Diagnostic_Send(initString, portname)
             Catch ex As Exception
                 UpdateStatusList(portname, "Error Opening Com Port")
             End Try
@@ -519,7 +519,7 @@ Public Class Form1
         i += 1
 
         ' The Hex folder beside the executable must exist, or GetFiles throws in Load.
-        FileList = IO.Directory.GetFiles(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Hex"), "*.hex").ToArray()
+        FileList = IO.Directory.GetFiles(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Hex"), "*.hex")
         Array.Sort(FileList)
         Dim tst1 As String
         Dim tst2 As String
@@ -650,8 +650,7 @@ Public Class Form1
         ' SystemTimer is off for the round, so each open port gets one ProcessPortTick per round,
         ' in list order.
         For i = 0 To PortsOpen.Count - 1
-            Dim cp As PortStatus = PortsOpen(i)
-            ProcessPortTick(cp)
+            ProcessPortTick(PortsOpen(i))
         Next
         SystemTimer.Enabled = True
     End Sub
